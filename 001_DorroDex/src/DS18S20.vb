@@ -90,11 +90,10 @@ Public Class DS18S20
             End If
 
 
-            ' Half-degree count truncated by 0.25 and refined by the count registers. Example: lsb
-            ' &H32 (y = 50), countRemain 12, countPerC 16 gives 49.75 + 4/16 = 50, halved to 25.0
-            ' C. A countPerC of zero throws DivideByZeroException.
-            temperature = (y - 0.25D) + ((CInt(countPerC) - countRemain) / CDec(countPerC))
-            temperature = temperature / 2
+            ' TEMP_READ (the reading with its 0.5 degree bit dropped) less 0.25, refined by the count
+            ' registers. Example: lsb &H2B (y = 43, TEMP_READ 21), countRemain 4, countPerC 16
+            ' gives 20.75 + 12/16 = 21.5 C. A countPerC of zero throws DivideByZeroException.
+            temperature = ((y >> 1) - 0.25D) + ((CInt(countPerC) - countRemain) / CDec(countPerC))
 
             Return temperature
         End Function

@@ -40,7 +40,8 @@ Public Class HA7Net
     'for the duration of the listen timeout. This is a static function and does not require an instance
     'of the HA7Net class.
     Public Shared Function DiscoverHA7Nets() As ArrayList
-        Dim mcastGroup As New IPEndPoint(IPAddress.Parse("224.1.2.3"), &H11D7)
+        ' HA7NET_DISCOVERY_ADDRESS, when set, replaces the multicast group (e.g. 127.0.0.1).
+        Dim mcastGroup As New IPEndPoint(IPAddress.Parse(If(Environment.GetEnvironmentVariable("HA7NET_DISCOVERY_ADDRESS"), "224.1.2.3")), &H11D7)
         ' The request is four bytes: "HA", then the command word 0x0001 in big-endian order.
         Dim mcastTransmitMsg As Byte() = Text.Encoding.ASCII.GetBytes("HA" + vbNullChar + Chr(&H1))
         ' VB sizes this array as 257 bytes (index 0 to 256). ParseMulticastResponse reads fixed

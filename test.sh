@@ -1,0 +1,16 @@
+#!/usr/bin/env bash
+# Builds everything, starts the 1-Wire stand-in, runs the tests one at a time under Xvfb and
+# ends with one line "N passed, N failed".
+set -u
+cd "$(dirname "$0")"
+dotnet build tests/Tests.vbproj -nologo -v q || exit 1
+dotnet build stubs/StandIn.vbproj -nologo -v q || exit 1
+. stubs/standin.sh
+runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
+xvfb-run -a env LD_PRELOAD="$SERIAL_SHIM" mono "$runner" tests/bin/Debug/net48/Tests.dll \
+  -noappdomain -parallel none | tee "$STANDIN_DIR/tests.log"
+status=${PIPESTATUS[0]}
+totals=$(grep -o "Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*" "$STANDIN_DIR/tests.log" | tail -1)
+read -r total errors failed skipped <<<"$(echo "$totals" | grep -o "[0-9]*" | tr '\n' ' ')"
+echo "$((${total:-0} - ${failed:-0} - ${skipped:-0})) passed, $((${failed:-0} + ${errors:-0})) failed"
+exit "$status"
