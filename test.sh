@@ -3,8 +3,8 @@
 # ends with one line "N passed, N failed".
 set -u
 cd "$(dirname "$0")"
-dotnet build tests/Tests.vbproj -nologo -v q || exit 1
-dotnet build stubs/StandIn.vbproj -nologo -v q || exit 1
+dotnet build tests/Tests.vbproj -nologo -v q -clp:ErrorsOnly || exit 1
+dotnet build stubs/StandIn.vbproj -nologo -v q -clp:ErrorsOnly || exit 1
 . stubs/standin.sh
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
 xvfb-run -a env LD_PRELOAD="$SERIAL_SHIM" mono "$runner" tests/bin/Debug/net48/Tests.dll \
