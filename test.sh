@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds everything, starts the 1-Wire stand-in, runs the tests one at a time under Xvfb and
+# Builds everything, starts the 1-Wire stand-in and Xvfb, runs the tests one at a time and
 # ends with one line "N passed, N failed".
 set -u
 cd "$(dirname "$0")"
@@ -7,7 +7,12 @@ dotnet build tests/Tests.vbproj -nologo -v q -clp:ErrorsOnly || exit 1
 dotnet build stubs/StandIn.vbproj -nologo -v q -clp:ErrorsOnly || exit 1
 . stubs/standin.sh
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
-xvfb-run -a env LD_PRELOAD="$SERIAL_SHIM" mono "$runner" tests/bin/Debug/net48/Tests.dll \
+display=99
+while [ -e /tmp/.X$display-lock ]; do display=$((display + 1)); done
+Xvfb :$display -nolisten tcp > "$STANDIN_DIR/xvfb.log" 2>&1 &
+standin_pids+=($!)
+for _ in $(seq 100); do [ -e /tmp/.X11-unix/X$display ] && break; sleep 0.1; done
+DISPLAY=:$display LD_PRELOAD="$SERIAL_SHIM" mono "$runner" tests/bin/Debug/net48/Tests.dll \
   -noappdomain -parallel none | tee "$STANDIN_DIR/tests.log"
 status=${PIPESTATUS[0]}
 totals=$(grep -o "Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*" "$STANDIN_DIR/tests.log" | tail -1)

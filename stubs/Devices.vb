@@ -194,7 +194,7 @@ Public Class DS2406
         If Not isRead Then
             written.Add(b)
             ' 05, three FF, then the value low and high and a check byte.
-            If written.Count = 6 AndAlso written(0) = &H5 Then value = written(4) Or (written(5) << 8)
+            If written.Count = 6 AndAlso written(0) = &H5 Then value = written(4) Or (CInt(written(5)) << 8)
             Return &HFF
         End If
         readCount += 1
@@ -239,7 +239,7 @@ Public Class DS2423
 
     Protected Overrides Function Slot(ByVal b As Byte) As Byte
         If Pos = 1 AndAlso Command <> &HAA Then ta = b
-        If Pos = 2 AndAlso Command <> &HAA Then ta = ta Or (b << 8)
+        If Pos = 2 AndAlso Command <> &HAA Then ta = ta Or (CInt(b) << 8)
         Dim k As Integer = Pos - 3
         Select Case Command
             Case &HF

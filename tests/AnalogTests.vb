@@ -1,0 +1,45 @@
+' DS2406 and the PELLELIX analog output and probe built on it, against the stand-in.
+Public Class AnalogTests
+
+    <Fact>
+    Public Sub DS2406MemoryStatusAndChannelAccess()
+        Dim switch As New DS2406(AnalogOutput, NewHA7Net())
+        Dim pages As ArrayList = switch.ReadMemoryPages(0, 4)
+        Assert.Equal(4, pages.Count)
+        Assert.StartsWith("00414F5554", pages(1))
+        Assert.Equal(&H5A, switch.WriteStatus(1, &H5A))
+        Assert.Equal(&H5A, switch.ReadStatus(1))
+        Assert.True(switch.ReadPowerSupply())
+        Assert.Equal(2, switch.GetNumberOfChannels())
+        switch.ResetActivityLatches()
+        ' Powered, two channels, both PIO sensed high, latches and flip-flops clear.
+        Assert.Equal(&HC3, switch.GetChannelInfoByte())
+    End Sub
+
+    <Fact>
+    Public Sub AnalogOutputSetAndReadBack()
+        Dim switch As New DS2406(AnalogOutput, NewHA7Net())
+        Assert.Equal("AOUT", PELLELIXAnalogOutput.getPELLELIXAnalogOutputDeviceType(switch))
+        Dim output As New PELLELIXAnalogOutput(switch)
+        output.setValue(5)
+        Assert.Equal(4.99985D, Math.Round(output.readValue(), 5))
+        Dim docs As String = output.createDocumentation()
+        Assert.Contains("Label Name: Z2TEN", docs)
+        Assert.Contains("Units Label: Volts", docs)
+        Assert.Contains("Getting URL: /1Wire/WriteBlock.html?Data=F5", docs)
+    End Sub
+
+    <Fact>
+    Public Sub AnalogProbeReadsCompensatedValue()
+        Dim switch As New DS2406(AnalogProbe, NewHA7Net())
+        Assert.Equal("APRB", PELLELIXAnalogProbe.getPELLELIXAnalogProbeDeviceType(switch))
+        ' Raw 2000 at 35 C, calibrated 0 at 400 and 100 at 3600, 100 ppm a degree from 25 C.
+        Assert.Equal(50.0625D, New PELLELIXAnalogProbe(switch).readValue())
+    End Sub
+
+    <Fact>
+    Public Sub TypeTestsRefuseTheOtherDevice()
+        Assert.Equal("", PELLELIXAnalogOutput.getPELLELIXAnalogOutputDeviceType(New DS2406(AnalogProbe, NewHA7Net())))
+        Assert.Equal("", PELLELIXAnalogProbe.getPELLELIXAnalogProbeDeviceType(New DS2406(AnalogOutput, NewHA7Net())))
+    End Sub
+End Class
