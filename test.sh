@@ -7,12 +7,12 @@ dotnet build tests/Tests.vbproj -nologo -v q -clp:ErrorsOnly || exit 1
 dotnet build stubs/StandIn.vbproj -nologo -v q -clp:ErrorsOnly || exit 1
 . stubs/standin.sh
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
-display=99
-while [ -e /tmp/.X$display-lock ]; do display=$((display + 1)); done
-Xvfb :$display -nolisten tcp > "$STANDIN_DIR/xvfb.log" 2>&1 &
+# Xvfb picks a free display and writes its number once it takes connections.
+: > "$STANDIN_DIR/display"
+Xvfb -displayfd 3 -nolisten tcp 3> "$STANDIN_DIR/display" > "$STANDIN_DIR/xvfb.log" 2>&1 &
 standin_pids+=($!)
-for _ in $(seq 100); do [ -e /tmp/.X11-unix/X$display ] && break; sleep 0.1; done
-DISPLAY=:$display LD_PRELOAD="$SERIAL_SHIM" mono "$runner" tests/bin/Debug/net48/Tests.dll \
+for _ in $(seq 100); do [ -s "$STANDIN_DIR/display" ] && break; sleep 0.1; done
+DISPLAY=:$(cat "$STANDIN_DIR/display") LD_PRELOAD="$SERIAL_SHIM" mono "$runner" tests/bin/Debug/net48/Tests.dll \
   -noappdomain -parallel none | tee "$STANDIN_DIR/tests.log"
 status=${PIPESTATUS[0]}
 totals=$(grep -o "Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*" "$STANDIN_DIR/tests.log" | tail -1)
