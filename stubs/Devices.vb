@@ -61,12 +61,11 @@ Public MustInherit Class Device
     End Function
 End Class
 
-' Family 10. The 9-bit reading is T rounded to half a degree; COUNT_REMAIN holds the rest as
-' T = TEMP_READ - 0.25 + (COUNT_PER_C - COUNT_REMAIN) / COUNT_PER_C with COUNT_PER_C 16.
-Public Class DS18S20
+' A temperature sensor: 44 converts into the scratchpad, BE reads it.
+Public MustInherit Class Thermometer
     Inherits Device
     Public Temperature As Decimal
-    Private sp() As Byte = {&HAA, 0, &H4B, &H46, &HFF, &HFF, &HC, &H10, &HFF}
+    Protected sp() As Byte
 
     Public Overrides Sub Setup(ByVal key As String, ByVal value As String)
         If key = "temperature" Then Temperature = Decimal.Parse(value, CultureInfo.InvariantCulture)
@@ -76,17 +75,29 @@ Public Class DS18S20
         If Command = &H44 Then Convert()
     End Sub
 
-    Private Sub Convert()
-        Dim half As Integer = CInt(Math.Floor(Temperature * 2 + 0.5D))
-        sp(0) = CByte(half And &HFF)
-        sp(1) = CByte(If(half < 0, &HFF, 0))
-        sp(6) = CByte(Math.Round(16 - (Temperature + 0.25D - (half >> 1)) * 16))
-    End Sub
+    Protected MustOverride Sub Convert()
 
     Protected Overrides Function Slot(ByVal b As Byte) As Byte
         If Command = &HBE AndAlso Pos <= 9 Then Return sp(Pos - 1)
         Return &HFF
     End Function
+End Class
+
+' Family 10. The 9-bit reading is T rounded to half a degree; COUNT_REMAIN holds the rest as
+' T = TEMP_READ - 0.25 + (COUNT_PER_C - COUNT_REMAIN) / COUNT_PER_C with COUNT_PER_C 16.
+Public Class DS18S20
+    Inherits Thermometer
+
+    Public Sub New()
+        sp = New Byte() {&HAA, 0, &H4B, &H46, &HFF, &HFF, &HC, &H10, &HFF}
+    End Sub
+
+    Protected Overrides Sub Convert()
+        Dim half As Integer = CInt(Math.Floor(Temperature * 2 + 0.5D))
+        sp(0) = CByte(half And &HFF)
+        sp(1) = CByte(If(half < 0, &HFF, 0))
+        sp(6) = CByte(Math.Round(16 - (Temperature + 0.25D - (half >> 1)) * 16))
+    End Sub
 
     ' What an HA7Net reads: a conversion, then the scratchpad decoded by the rule above.
     Public Function Read() As Decimal
@@ -98,20 +109,14 @@ End Class
 
 ' Family 28: 16-bit two's complement reading in 1/16 degree, lower bits dropped below 12 bits.
 Public Class DS18B20
-    Inherits Device
-    Public Temperature As Decimal
+    Inherits Thermometer
+
     ' Power-on scratchpad: 85 C, TH, TL, 12 bits.
-    Private sp() As Byte = {&H50, &H5, &H4B, &H46, &H7F, &HFF, &HC, &H10, &HFF}
-
-    Public Overrides Sub Setup(ByVal key As String, ByVal value As String)
-        If key = "temperature" Then Temperature = Decimal.Parse(value, CultureInfo.InvariantCulture)
+    Public Sub New()
+        sp = New Byte() {&H50, &H5, &H4B, &H46, &H7F, &HFF, &HC, &H10, &HFF}
     End Sub
 
-    Protected Overrides Sub Begin()
-        If Command = &H44 Then Convert()
-    End Sub
-
-    Private Sub Convert()
+    Protected Overrides Sub Convert()
         Dim raw As Integer = CInt(Math.Floor(Temperature * 16)) And Not ((1 << (12 - Resolution)) - 1)
         sp(0) = CByte(raw And &HFF)
         sp(1) = CByte((raw >> 8) And &HFF)
@@ -128,8 +133,7 @@ Public Class DS18B20
 
     Protected Overrides Function Slot(ByVal b As Byte) As Byte
         If Command = &H4E AndAlso Pos <= 3 Then sp(Pos + 1) = b
-        If Command = &HBE AndAlso Pos <= 9 Then Return sp(Pos - 1)
-        Return &HFF
+        Return MyBase.Slot(b)
     End Function
 
     Public Function Read(ByVal res As Integer) As Decimal
