@@ -152,6 +152,7 @@ Public Class DS2406
     Private value As Integer
     Private raw As Integer
     Private control As Byte
+    Private statusAddress As Integer
     Private dataCount, crcLeft, readCount As Integer
     Private written As New List(Of Byte)
 
@@ -162,15 +163,13 @@ Public Class DS2406
     End Sub
 
     Protected Overrides Function Slot(ByVal b As Byte) As Byte
-        Dim address As Integer = Pos - 3
+        If Pos = 1 Then statusAddress = b And 7
         Select Case Command
             Case &HAA
-                If Pos = 1 Then written.Clear() : written.Add(b)
-                If Pos >= 3 AndAlso written(0) + address < 8 Then Return status(written(0) + address)
+                If Pos >= 3 AndAlso statusAddress + Pos - 3 < 8 Then Return status(statusAddress + Pos - 3)
             Case &H55
-                If Pos = 1 Then written.Clear() : written.Add(b)
-                If Pos = 3 Then status(written(0) And 7) = b
-                If Pos > 3 Then Return status(written(0) And 7)
+                If Pos = 3 Then status(statusAddress) = b
+                If Pos > 3 Then Return status(statusAddress)
             Case &HF5
                 Return ChannelAccess(b)
         End Select
@@ -282,6 +281,7 @@ Public Class DS2438
     Private Temperature, VDD, VAD As Decimal
     Private memory()() As Byte = Enumerable.Range(0, 8).Select(Function(i) New Byte(7) {}).ToArray()
     Private scratch()() As Byte = Enumerable.Range(0, 8).Select(Function(i) New Byte(7) {}).ToArray()
+    Private page As Integer
 
     Public Sub New()
         memory(0)(0) = &HF
@@ -310,7 +310,6 @@ Public Class DS2438
     End Sub
 
     Protected Overrides Function Slot(ByVal b As Byte) As Byte
-        Static page As Integer
         If Pos = 1 Then
             page = b And 7
             If Command = &HB8 Then scratch(page) = CType(memory(page).Clone(), Byte())
