@@ -153,7 +153,7 @@ Public Class DS2406
     Private raw As Integer
     Private control As Byte
     Private statusAddress As Integer
-    Private dataCount, crcLeft, readCount As Integer
+    Private dataCount, crcLeft, readCount, crc As Integer
     Private written As New List(Of Byte)
 
     Public Overrides Sub Setup(ByVal key As String, ByVal v As String)
@@ -176,19 +176,28 @@ Public Class DS2406
         Return &HFF
     End Function
 
+    ' The CRC16 runs over the command and every byte on the wire up to each CRC pair, which the
+    ' device sends inverted, low byte first; the next CRC starts from 0.
     Private Function ChannelAccess(ByVal b As Byte) As Byte
         If Pos = 1 Then
             control = b
             If (b And &H80) <> 0 Then info = info And &HCF
             dataCount = 0 : crcLeft = 0 : readCount = 0
             written.Clear()
+            crc = Crc16(&HF5, 0)
         End If
-        If Pos = 3 Then Return info
-        If Pos < 4 Then Return &HFF
         If crcLeft > 0 Then
             crcLeft -= 1
-            Return &HFF
+            Dim half As Byte = CByte((Not crc >> (8 - 8 * crcLeft)) And &HFF)
+            If crcLeft = 0 Then crc = 0
+            Return half
         End If
+        Dim r As Byte = If(Pos = 3, info, If(Pos < 3, CByte(&HFF), DataSlot(b)))
+        crc = Crc16(b And r, crc)
+        Return r
+    End Function
+
+    Private Function DataSlot(ByVal b As Byte) As Byte
         dataCount += 1
         Dim readInitially As Boolean = (control And &H40) <> 0
         Dim isRead As Boolean = If((control And &H20) <> 0, (dataCount Mod 2 = 1) = readInitially, readInitially)
@@ -210,6 +219,14 @@ Public Class DS2406
                 Return CByte(If(readCount = 3, Not Reverse(raw >> 4, 8) And &HFF, (Not Reverse(raw And &HF, 4) And &HF) Or &HF0))
         End Select
         Return &HFF
+    End Function
+
+    Private Shared Function Crc16(ByVal b As Integer, ByVal crc As Integer) As Integer
+        crc = crc Xor b
+        For i As Integer = 1 To 8
+            crc = If((crc And 1) <> 0, (crc >> 1) Xor &HA001, crc >> 1)
+        Next
+        Return crc
     End Function
 
     Private Shared Function Reverse(ByVal x As Integer, ByVal bits As Integer) As Integer

@@ -11,7 +11,8 @@ Public Class AnalogTests
         Assert.Equal(&H5A, switch.ReadStatus(1))
         Assert.True(switch.ReadPowerSupply())
         Assert.Equal(2, switch.GetNumberOfChannels())
-        switch.ResetActivityLatches()
+        Assert.Equal(1, New DS2406(AnalogProbe, NewHA7Net()).GetNumberOfChannels())
+        Assert.Equal(0, switch.ResetActivityLatches())
         ' Powered, two channels, both PIO sensed high, latches and flip-flops clear.
         Assert.Equal(&HC3, switch.GetChannelInfoByte())
     End Sub
@@ -21,8 +22,9 @@ Public Class AnalogTests
         Dim switch As New DS2406(AnalogOutput, NewHA7Net())
         Assert.Equal("AOUT", PELLELIXAnalogOutput.getPELLELIXAnalogOutputDeviceType(switch))
         Dim output As New PELLELIXAnalogOutput(switch)
+        ' Scale 10 and offset 1: 5 is sent as (5 - 1) / (10 / 32767), 13107.
         output.setValue(5)
-        Assert.Equal(4.99985D, Math.Round(output.readValue(), 5))
+        Assert.Equal(5.00006D, Math.Round(output.readValue(), 5))
         Dim docs As String = output.createDocumentation()
         Assert.Contains("Label Name: Z2TEN", docs)
         Assert.Contains("Units Label: Volts", docs)
@@ -35,6 +37,25 @@ Public Class AnalogTests
         Assert.Equal("APRB", PELLELIXAnalogProbe.getPELLELIXAnalogProbeDeviceType(switch))
         ' Raw 2000 at 35 C, calibrated 0 at 400 and 100 at 3600, 100 ppm a degree from 25 C.
         Assert.Equal(50.0625D, New PELLELIXAnalogProbe(switch).readValue())
+    End Sub
+
+    <Fact>
+    Public Sub BusErrorsAndCorruptDataThrowAndReleaseTheLock()
+        Dim bus As New FaultyHA7Net()
+        Dim output As New PELLELIXAnalogOutput(New DS2406(AnalogOutput, bus))
+        Dim probe As New PELLELIXAnalogProbe(New DS2406(AnalogProbe, bus))
+        Dim ct1 As New PELLELIX_CT1Counter(New DS2423(Counter, bus))
+        bus.Noisy = True
+        Assert.Throws(Of IO.IOException)(Function() output.readValue())
+        Assert.Equal(0, bus.LocksHeld)
+        bus.Noisy = False
+        bus.ResetFails = True
+        Assert.Throws(Of IO.IOException)(Sub() output.setValue(5))
+        Assert.Equal(0, bus.LocksHeld)
+        Assert.Throws(Of IO.IOException)(Function() probe.readValue())
+        Assert.Equal(0, bus.LocksHeld)
+        Assert.Throws(Of IO.IOException)(Function() ct1.getCurrentCount(Nothing))
+        Assert.Equal(0, bus.LocksHeld)
     End Sub
 
     <Fact>

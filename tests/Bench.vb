@@ -20,3 +20,37 @@ Public Module Bench
         Return New HA5(Environment.GetEnvironmentVariable("HA5_ADDRESS"), Environment.GetEnvironmentVariable("HA5_PORT"), 9600, False)
     End Function
 End Module
+
+' The stand-in's HA7Net with bus faults: with Noisy, the last byte of every block read back has a
+' bit flipped; with ResetFails, a bus reset throws. LocksHeld counts the locks not released.
+Public Class FaultyHA7Net
+    Inherits HA7Net
+    Public Noisy, ResetFails As Boolean
+    Public LocksHeld As Integer
+
+    Public Sub New()
+        MyBase.New("127.0.0.1", CInt(Environment.GetEnvironmentVariable("STANDIN_HTTP_PORT")))
+    End Sub
+
+    Public Overrides Function OW_GetLock() As OWInterface.OW_Response
+        LocksHeld += 1
+        Return MyBase.OW_GetLock()
+    End Function
+
+    Public Overrides Function OW_ReleaseLock() As OWInterface.OW_Response
+        LocksHeld -= 1
+        Return MyBase.OW_ReleaseLock()
+    End Function
+
+    Public Overrides Function OW_ResetBus() As OWInterface.OW_Response
+        If ResetFails Then Throw New IO.IOException("bus reset failed")
+        Return MyBase.OW_ResetBus()
+    End Function
+
+    Public Overrides Function OW_WriteBlock(ByVal WhatToWrite As String, Optional ByVal Address As String = "") As OWInterface.OW_Response
+        Dim response As OWInterface.OW_Response = MyBase.OW_WriteBlock(WhatToWrite, Address)
+        Dim reply As String = CStr(response.Data(0))
+        If Noisy Then response.Data(0) = reply.Remove(reply.Length - 2) & Hex2(Convert.ToByte(reply.Substring(reply.Length - 2), 16) Xor 1)
+        Return response
+    End Function
+End Class

@@ -11,8 +11,14 @@ Public Class CounterAndHumidityTests
         Assert.Equal(New Byte() {0, 1, 4, 1, 2, 3, 4, 5}, scratchpad.Take(8).ToArray())
         chip.CopyScratchpad(scratchpad(0), scratchpad(1), scratchpad(2), Nothing)
         Assert.Equal(New Byte() {1, 2, 3, 4, 5}, chip.ReadMemory(&H0, &H1, 5, Nothing))
-        ' Page 15 (address 01E0): its 32 bytes, then its counter, low byte first.
-        Assert.Equal(300, BitConverter.ToInt32(chip.ReadMemoryPlusCounter(&HE0, &H1, Nothing), 32))
+        ' Page 15 (address 01E0): its 32 bytes, its counter (low byte first), four zero bytes and
+        ' the CRC.
+        Dim page15() As Byte = chip.ReadMemoryPlusCounter(&HE0, &H1, Nothing)
+        Assert.Equal(42, page15.Length)
+        Assert.Equal(300, BitConverter.ToInt32(page15, 32))
+        ' From offset 27 the scratchpad is read to its end.
+        chip.WriteScratchpad(&HFB, &H1, New Byte() {1, 2, 3, 4, 5}, Nothing)
+        Assert.Equal(New Byte() {&HFB, 1, &H1F, 1, 2, 3, 4, 5}, chip.ReadScratchpad(Nothing))
     End Sub
 
     <Fact>
@@ -25,6 +31,7 @@ Public Class CounterAndHumidityTests
     <Fact>
     Public Sub CounterTypeTestRefusesADeviceWithoutFileRecord2()
         Assert.Equal("", PELLELIX_CT1Counter.getPELLELIXCounterType(New DS2423(HumidityProbe, NewHA7Net())))
+        Assert.Throws(Of IO.IOException)(Function() New PELLELIX_CT1Counter(New DS2423(HumidityProbe, NewHA7Net())).getCurrentCount(Nothing))
     End Sub
 
     <Fact>
@@ -33,6 +40,8 @@ Public Class CounterAndHumidityTests
         Assert.Equal(23.5F, chip.GetTemperature(Nothing))
         Assert.Equal(5.0F, chip.GetVoltage(DS2438.AD_SOURCE_VDD, Nothing))
         Assert.Equal(2.0F, chip.GetVoltage(DS2438.AD_SOURCE_VAD, Nothing))
+        ' Only the AD bit of the configuration changes.
+        Assert.Equal(&H7, chip.ReadScratchpad(0, Nothing)(0))
     End Sub
 
     <Fact>

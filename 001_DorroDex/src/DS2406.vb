@@ -68,17 +68,20 @@ Public Class DS2406
         Dim response As OWInterface.OW_Response
 
         If StartPage > 3 Or StartPage + numPages > 4 Then
+            Throw New ArgumentOutOfRangeException("StartPage", "The DS2406 has pages 0 to 3 only.")
         End If
 
         With BusMaster
             ' The lock spans the page read and the bus reset, so no other bus user can interleave
             ' with them.
             .OW_GetLock()
+            Try
+                response = .OW_ReadPages(StartPage, numPages, ROMId)
 
-            response = .OW_ReadPages(StartPage, numPages, ROMId)
-
-            .OW_ResetBus()
-            .OW_ReleaseLock()
+                .OW_ResetBus()
+            Finally
+                .OW_ReleaseLock()
+            End Try
 
         End With
 
@@ -300,9 +303,8 @@ Public Class DS2406
                     ' Steps past the two CRC bytes so they are not treated as data.
                     L_Index = L_Index + 2
                     If crc <> &HB001 Then
+                        Throw New IO.IOException("Invalid CRC16 read from the DS2406.")
                     End If
-                    CRC_Pend = True
-                Else
                     CRC_Pend = True
                 End If
 
@@ -357,8 +359,8 @@ Public Class DS2406
 
         channelInfoByte = GetChannelInfoByte()
 
-        If channelInfoByte And &H0 Then
-            ' one channel.  Only if the #0 marker is a 1.
+        If (channelInfoByte And &H40) = 0 Then
+            ' one channel.  Only if bit 6 of the channel info byte is a 0.
             Return 1
         Else
             Return 2
@@ -393,24 +395,25 @@ Public Class DS2406
     ' ---------------------------------------------------------------------------
     ' Reset the Activity latch(es)
     '
-    ' @return 0x00 All activity latches are 0
-    '                  0xAA or 0xFF One or more activity latches is not 0
-    '         Any Other - Communication error
+    ' @return the activity latch bits (4 and 5) of the channel info byte read in the same
+    '         access: 0x00 All activity latches are 0, else one or more is not 0
     '
     Public Function ResetActivityLatches() As Byte
         Dim result As String
         Dim writeData() As Byte = New Byte() {&HFF}
 
         BusMaster.OW_GetLock()
-        BusMaster.OW_AddressDevice(ROMId)
+        Try
+            BusMaster.OW_AddressDevice(ROMId)
 
-        ' Reset Activity Latch to 0
-        result = ChannelAccess(writeData, False, True, CRC_EVERY_BYTE, CHANNEL_A_ONLY, True, False)
+            ' Reset Activity Latch to 0
+            result = ChannelAccess(writeData, False, True, CRC_EVERY_BYTE, CHANNEL_A_ONLY, True, False)
+        Finally
+            BusMaster.OW_ReleaseLock()
+        End Try
 
-        BusMaster.OW_ReleaseLock()
-
-        ' The result byte is the last byte of the exchange.
-        Return "&H" & Microsoft.VisualBasic.Right(result, 2)
+        ' Characters 7 to 8 are the channel info byte, as in readChannelInfoByte.
+        Return CByte("&H" & Mid(result, 7, 2)) And &H30
 
     End Function
 
@@ -424,12 +427,14 @@ Public Class DS2406
         Dim writeData() As Byte = New Byte() {&HFF}
 
         BusMaster.OW_GetLock()
-        BusMaster.OW_AddressDevice(ROMId)
+        Try
+            BusMaster.OW_AddressDevice(ROMId)
 
-        ' Read Status/Control info byte
-        result = ChannelAccess(writeData, False, True, CRC_EVERY_BYTE, CHANNEL_A_ONLY, False, False)
-
-        BusMaster.OW_ReleaseLock()
+            ' Read Status/Control info byte
+            result = ChannelAccess(writeData, False, True, CRC_EVERY_BYTE, CHANNEL_A_ONLY, False, False)
+        Finally
+            BusMaster.OW_ReleaseLock()
+        End Try
 
 
         ' Characters 7 to 8 are the fourth byte, the info byte slot after the command, control

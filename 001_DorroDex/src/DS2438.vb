@@ -45,18 +45,20 @@ Public Class DS2438
             releaseLock = False
         End If
 
-        'Convert the temperature based on what was written to the scratchpad
-        Convert_T(lockid)
+        Try
+            'Convert the temperature based on what was written to the scratchpad
+            Convert_T(lockid)
 
-        'Recall the Memory
-        RecallMemory(&H0, lockid)
+            'Recall the Memory
+            RecallMemory(&H0, lockid)
 
-        'Read the scratchpad
-        Scratchpad = ReadScratchpad(&H0, lockid)
-
-        ' The lock is released before decoding because the decoding uses only the bytes already
-        ' read.
-        If releaseLock Then BusMaster.OW_ReleaseLock()
+            'Read the scratchpad
+            Scratchpad = ReadScratchpad(&H0, lockid)
+        Finally
+            ' The lock is released before decoding because the decoding uses only the bytes already
+            ' read.
+            If releaseLock Then BusMaster.OW_ReleaseLock()
+        End Try
 
         'Calculate the result
         decNum = Scratchpad(2) * 256 Or Scratchpad(1)
@@ -87,23 +89,26 @@ Public Class DS2438
             releaseLock = False
         End If
 
-        Dim scratchPad() As Byte = ReadScratchpad(0, lockid)
-        temp = scratchPad(0)
-        temp = temp Or CONFIG_AD
-        ' ADSelect is expected to be 0 or 1. For AD_SOURCE_VDD the mask is &H08, so only the AD
-        ' bit survives. For AD_SOURCE_VAD the whole byte becomes 0.
-        temp = temp And CByte(ADSelect * CONFIG_AD)
-        scratchPad(0) = temp
-        WriteScratchpad(&H0, scratchPad, lockid)
-        Convert_V(lockid)
-        RecallMemory(&H0, lockid)
-        scratchPad = ReadScratchpad(&H0, lockid)
-        ' The reading is in units of 10 mV, low byte at 3 and high byte at 4. For example, 500
-        ' gives 5.00.
-        decNum = scratchPad(4) * 256 + scratchPad(3)
-        VoltageSingle = CSng(decNum / 100)
+        Try
+            Dim scratchPad() As Byte = ReadScratchpad(0, lockid)
+            temp = scratchPad(0)
+            temp = temp Or CONFIG_AD
+            ' ADSelect is expected to be 0 or 1. For AD_SOURCE_VDD the mask is &HFF, so the AD bit
+            ' stays set. For AD_SOURCE_VAD it is &HF7, so only the AD bit is cleared.
+            temp = temp And (Not CONFIG_AD Or CByte(ADSelect * CONFIG_AD))
+            scratchPad(0) = temp
+            WriteScratchpad(&H0, scratchPad, lockid)
+            Convert_V(lockid)
+            RecallMemory(&H0, lockid)
+            scratchPad = ReadScratchpad(&H0, lockid)
+            ' The reading is in units of 10 mV, low byte at 3 and high byte at 4. For example, 500
+            ' gives 5.00.
+            decNum = scratchPad(4) * 256 + scratchPad(3)
+            VoltageSingle = CSng(decNum / 100)
 
-        If releaseLock Then BusMaster.OW_ReleaseLock()
+        Finally
+            If releaseLock Then BusMaster.OW_ReleaseLock()
+        End Try
         Return VoltageSingle
     End Function
 
@@ -116,9 +121,12 @@ Public Class DS2438
             releaseLockFlag = False
         End If
 
-        BusMaster.OW_WriteBlock(PROTOCOL_WRITE_SCRATCHPAD & Hex2(PageNumber) & Hex2(whatToWrite), ROMId)
-        BusMaster.OW_ResetBus()
-        If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        Try
+            BusMaster.OW_WriteBlock(PROTOCOL_WRITE_SCRATCHPAD & Hex2(PageNumber) & Hex2(whatToWrite), ROMId)
+            BusMaster.OW_ResetBus()
+        Finally
+            If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        End Try
 
     End Function
 
@@ -132,13 +140,16 @@ Public Class DS2438
         End If
 
         Dim reply As String
-        ' Sends the command, the page number and 8 FF bytes. Dropping the first 4 hex characters
-        ' removes the echoed command and page, leaving the 8 page bytes.
-        reply = CStr(BusMaster.OW_WriteBlock(PROTOCOL_READ_SCRATCHPAD & Hex2(pageNumber) & "FFFFFFFFFFFFFFFF", ROMId).Data(0))
-        reply = Microsoft.VisualBasic.Right(reply, Len(reply) - 4)
+        Try
+            ' Sends the command, the page number and 8 FF bytes. Dropping the first 4 hex characters
+            ' removes the echoed command and page, leaving the 8 page bytes.
+            reply = CStr(BusMaster.OW_WriteBlock(PROTOCOL_READ_SCRATCHPAD & Hex2(pageNumber) & "FFFFFFFFFFFFFFFF", ROMId).Data(0))
+            reply = Microsoft.VisualBasic.Right(reply, Len(reply) - 4)
 
-        BusMaster.OW_ResetBus()
-        If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+            BusMaster.OW_ResetBus()
+        Finally
+            If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        End Try
         Return PELLELIX_OWInterface.Hex2ByteArray(reply)
     End Function
 
@@ -151,12 +162,15 @@ Public Class DS2438
             releaseLockFlag = False
         End If
 
-        BusMaster.OW_WriteBlock(PROTOCOL_COPY_SCRATCHPAD & Hex2(pageNumber), ROMId)
-        ' Polls single bits and only moves on when a bit reads 1.
-        While BusMaster.OW_WriteBit(&H1).Data(0) = 0
-        End While
-        BusMaster.OW_ResetBus()
-        If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        Try
+            BusMaster.OW_WriteBlock(PROTOCOL_COPY_SCRATCHPAD & Hex2(pageNumber), ROMId)
+            ' Polls single bits and only moves on when a bit reads 1.
+            While BusMaster.OW_WriteBit(&H1).Data(0) = 0
+            End While
+            BusMaster.OW_ResetBus()
+        Finally
+            If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        End Try
     End Function
 
     Public Function RecallMemory(ByVal pageNumber As Byte, ByVal lockId As String) As Object
@@ -168,9 +182,12 @@ Public Class DS2438
             releaseLockFlag = False
         End If
 
-        BusMaster.OW_WriteBlock(PROTOCOL_RECALL_MEMORY & Hex2(pageNumber), ROMId)
-        BusMaster.OW_ResetBus()
-        If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        Try
+            BusMaster.OW_WriteBlock(PROTOCOL_RECALL_MEMORY & Hex2(pageNumber), ROMId)
+            BusMaster.OW_ResetBus()
+        Finally
+            If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        End Try
     End Function
 
     Public Function Convert_T(ByVal lockId As String) As Object
@@ -182,12 +199,15 @@ Public Class DS2438
             releaseLockFlag = False
         End If
 
-        BusMaster.OW_WriteBlock(PROTOCOL_CONVERT_T, ROMId)
-        While BusMaster.OW_WriteBit(&H1).Data(0) = 0
+        Try
+            BusMaster.OW_WriteBlock(PROTOCOL_CONVERT_T, ROMId)
+            While BusMaster.OW_WriteBit(&H1).Data(0) = 0
 
-        End While
-        BusMaster.OW_ResetBus()
-        If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+            End While
+            BusMaster.OW_ResetBus()
+        Finally
+            If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        End Try
     End Function
 
     Public Function Convert_V(ByVal lockId As String) As Object
@@ -199,10 +219,13 @@ Public Class DS2438
             releaseLockFlag = False
         End If
 
-        BusMaster.OW_WriteBlock(PROTOCOL_CONVERT_V, ROMId)
-        ' Waits a fixed 10 ms instead of polling, before the reset ends the transaction.
-        System.Threading.Thread.Sleep(10)
-        BusMaster.OW_ResetBus()
-        If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        Try
+            BusMaster.OW_WriteBlock(PROTOCOL_CONVERT_V, ROMId)
+            ' Waits a fixed 10 ms instead of polling, before the reset ends the transaction.
+            System.Threading.Thread.Sleep(10)
+            BusMaster.OW_ResetBus()
+        Finally
+            If releaseLockFlag Then BusMaster.OW_ReleaseLock()
+        End Try
     End Function
 End Class

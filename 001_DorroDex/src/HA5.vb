@@ -115,12 +115,12 @@ Public Class HA5
         whatToSend = Me.HA5Address & CMD_READ_PAGES & "," & OWInterface.Hex2(1) & OWInterface.Hex2(StartPage) & Chr(13)
         whatToReSend = Me.HA5Address & CMD_READ_PAGES & Chr(13)
         rawResponse = txHA5(whatToSend)
-        ' Drops the last character of the reply, which is its terminator.
-        response.Add(Microsoft.VisualBasic.Left(rawResponse, Len(rawResponse) - 1))
+        ' Drops the terminator at the end of the reply.
+        response.Add(rawResponse.TrimEnd(Chr(13)))
         ' A PagesToRead of 0 or 1 skips this loop, so at least one page is always read.
         For i = 1 To (PagesToRead - 1)
             rawResponse = txHA5(whatToReSend)
-            response.Add(Microsoft.VisualBasic.Left(rawResponse, Len(rawResponse) - 1))
+            response.Add(rawResponse.TrimEnd(Chr(13)))
         Next
         owResponse.Data = response
         owResponse.Exception_Code = "0"
@@ -239,7 +239,7 @@ Public Class HA5
         ' even, so a 7-character string gives 4.
         whatToSend = Me.HA5Address & CMD_WRITE_BLOCK & OWInterface.Hex2(CInt(Len(WhatToWrite) / 2)) & WhatToWrite & Chr(13)
         rawResponse = txHA5(whatToSend)
-        response.Add(Microsoft.VisualBasic.Left(rawResponse, Len(rawResponse) - 1))
+        response.Add(rawResponse.TrimEnd(Chr(13)))
         owResponse.Data = response
         owResponse.Exception_Code = "0"
         owResponse.Exception_Description = "None"
@@ -260,11 +260,11 @@ Public Class HA5
     ''' ends the wait early, so the reply may lack its terminator or be empty.
     ''' </summary>
     Private Function txHA5(ByVal whatToSend As String) As String
-        Dim response As String
+        Dim response As String = ""
         Dim myData As String
 
         comPort.tx(whatToSend)
-        ' The reply starts unset, so InStr returns 0 and at least one read is always made.
+        ' The reply starts empty, so InStr returns 0 and at least one read is always made.
         Do Until InStr(response, Chr(13)) > 0
             myData = comPort.rx
             If myData.Length = 0 Then

@@ -53,21 +53,24 @@ Public Class HA7Net
         Dim returnData As New ArrayList
         Dim devInfo As DiscoveryResponse
         Dim mcastSocket As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-        mcastSocket.SendTo(mcastTransmitMsg, mcastGroup)
-        'Sleep 3/4 of 1 second while we wait for the device to respond.
-        System.Threading.Thread.Sleep(750)
-        ' Only datagrams already queued after the 750 ms wait are read. The loop ends as soon as
-        ' the queue is empty, so a device answering later is not collected.
-        While mcastSocket.Available <> 0
-            mcastSocket.ReceiveFrom(mcastResponseMsg, mcastResponseMsg.Length, SocketFlags.None, ipInfo)
-            devInfo = ParseMulticastResponse(mcastResponseMsg)
-            If devInfo IsNot Nothing Then
-                ' The address comes from the sender of the datagram, not from the payload.
-                devInfo.IPAddress = ipInfo.Address
-                returnData.Add(devInfo)
-            End If
-        End While
-        mcastSocket.Close()
+        Try
+            mcastSocket.SendTo(mcastTransmitMsg, mcastGroup)
+            'Sleep 3/4 of 1 second while we wait for the device to respond.
+            System.Threading.Thread.Sleep(750)
+            ' Only datagrams already queued after the 750 ms wait are read. The loop ends as soon as
+            ' the queue is empty, so a device answering later is not collected.
+            While mcastSocket.Available <> 0
+                mcastSocket.ReceiveFrom(mcastResponseMsg, mcastResponseMsg.Length, SocketFlags.None, ipInfo)
+                devInfo = ParseMulticastResponse(mcastResponseMsg)
+                If devInfo IsNot Nothing Then
+                    ' The address comes from the sender of the datagram, not from the payload.
+                    devInfo.IPAddress = ipInfo.Address
+                    returnData.Add(devInfo)
+                End If
+            End While
+        Finally
+            mcastSocket.Close()
+        End Try
         Return returnData
     End Function
 
@@ -427,6 +430,7 @@ Public Class HA7Net
         Dim Params As New ArrayList
         Params.Add(New HttpParameter("Address_Array", address))
         Dim req = buildHttpWebRequest(URL_READ_TEMPERATRE, Params)
+        incrementLogLevel()
         ResponseContent = txHA7(req)
         'Build a regular expression to add all the addresses into the reutrn argument
 
@@ -457,6 +461,7 @@ Public Class HA7Net
         ' "{<address>,12}".
         Params.Add(New HttpParameter("DS18B20Request", "{" & address & "," & resolution.ToString() & "}"))
         Dim req = buildHttpWebRequest(URL_READ_DS18B20TEMPERATRE, Params)
+        incrementLogLevel()
         ResponseContent = txHA7(req)
         'Build a regular expression to add all the addresses into the reutrn argument
         'Changes for using update: <tr><td><INPUT TYPE="text" NAME="Temperature_1" VALUE="37.6875"></td><td>1</td><td>273031017</td></tr></tbody></table>
@@ -528,8 +533,12 @@ Public Class HA7Net
         Dim HTMLReader As StreamReader = New StreamReader(HTMLStream)
         ' The StreamReader uses its default UTF-8 decoding. Closing the reader also closes the
         ' response stream.
-        Dim HTMLData As String = HTMLReader.ReadToEnd()
-        HTMLReader.Close()
+        Dim HTMLData As String
+        Try
+            HTMLData = HTMLReader.ReadToEnd()
+        Finally
+            HTMLReader.Close()
+        End Try
         Return HTMLData
     End Function
     ' Parses some standard data that is stored in the HTML response file.

@@ -138,17 +138,20 @@ Public Class PELLELIXAnalogOutput
         ' The lock is held from addressing through the channel access, so no other bus user
         ' can interleave traffic between device selection and the transfer.
         PrimaryDS2406.BusMaster.OW_GetLock()
-        PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
-        Dim DS2406Data(3) As Byte
-        DS2406Data(0) = &HFB
-        DS2406Data(1) = &HFF
-        DS2406Data(2) = &HFF
-        DS2406Data(3) = &HFF
         Dim responseData As String
-        ' Same call as in setValue except the second argument, which is True here to match the
-        ' toggle read/write mode the log describes.
-        responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
-        PrimaryDS2406.BusMaster.OW_ReleaseLock()
+        Try
+            PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
+            Dim DS2406Data(3) As Byte
+            DS2406Data(0) = &HFB
+            DS2406Data(1) = &HFF
+            DS2406Data(2) = &HFF
+            DS2406Data(3) = &HFF
+            ' Same call as in setValue except the second argument, which is True here to match the
+            ' toggle read/write mode the log describes.
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
+        Finally
+            PrimaryDS2406.BusMaster.OW_ReleaseLock()
+        End Try
         log("Putting this all together, results in the following bus master communications:")
         log(PrimaryDS2406.BusMaster.getLog())
 
@@ -177,12 +180,12 @@ Public Class PELLELIXAnalogOutput
     Public Sub setValue(ByVal newEngineeringValue As Decimal)
         log("Set output level to " & newEngineeringValue & " " & unitsLabel)
         log("Calculating new analog level using the following formula:")
-        log("analogValue = (EngineeringValue / (Engineering Scale / 32767)) + Engineering Offset")
-        log("analogValue = (" & newEngineeringValue & " / (" & engrScale & " / 32767)) + " & engrOffset)
-        ' Example: with scale 32767 and offset 0 the divisor is 1, so a target of 1000.5 gives
-        ' 1000.5. Convert.ToInt32 rounds halves to even, so 1000 is sent. A stored scale of
-        ' zero makes this division throw DivideByZeroException.
-        Dim analogValue As Integer = Convert.ToInt32(newEngineeringValue / (engrScale / 32767) + engrOffset)
+        log("analogValue = (EngineeringValue - Engineering Offset) / (Engineering Scale / 32767)")
+        log("analogValue = (" & newEngineeringValue & " - " & engrOffset & ") / (" & engrScale & " / 32767)")
+        ' The inverse of readValue. Example: with scale 32767 and offset 0 the divisor is 1, so a
+        ' target of 1000.5 gives 1000.5. Convert.ToInt32 rounds halves to even, so 1000 is sent.
+        ' A stored scale of zero makes this division throw DivideByZeroException.
+        Dim analogValue As Integer = Convert.ToInt32((newEngineeringValue - engrOffset) / (engrScale / 32767))
         log("Analog Value = " & analogValue)
         log("To change the value of the analog output on the " & labelName & " , 9 data bytes need to be written out the PIO_A pin ")
         log("on the DS2406.  The first four bytes are constant: 0x05, 0xFF, 0xFF, 0xFF.")
@@ -220,15 +223,18 @@ Public Class PELLELIXAnalogOutput
         PrimaryDS2406.BusMaster.clearLog()
         ' Held across addressing, the transfer and the reset that follows.
         PrimaryDS2406.BusMaster.OW_GetLock()
-        PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
-        Dim responseData As String
-        ' Second argument False selects the write-only mode described in the log; readValue
-        ' passes True.
-        responseData = PrimaryDS2406.ChannelAccess(DS2406Data, False, False, 2, 4, True, False)
-        ' The reset closes the channel access before the lock is released, so the next bus
-        ' user starts after a reset.
-        PrimaryDS2406.BusMaster.OW_ResetBus()
-        PrimaryDS2406.BusMaster.OW_ReleaseLock()
+        Try
+            PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
+            Dim responseData As String
+            ' Second argument False selects the write-only mode described in the log; readValue
+            ' passes True.
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, False, False, 2, 4, True, False)
+            ' The reset closes the channel access before the lock is released, so the next bus
+            ' user starts after a reset.
+            PrimaryDS2406.BusMaster.OW_ResetBus()
+        Finally
+            PrimaryDS2406.BusMaster.OW_ReleaseLock()
+        End Try
         log("Putting this all together results in the following bus master communications:")
         log(PrimaryDS2406.BusMaster.getLog())
     End Sub
@@ -404,16 +410,19 @@ Public Class PELLELIXAnalogOutput
         log("The following are annotated examples of each primary operation, performed on " & _
         "the " & labelName & " with ROMId " & PrimaryDS2406.ROMId & " when accessed via an PELLELIX 1-Wire bus master.")
         log("<B>Initializing Analog Output Device</b>")
-        initializeAnalogOutput()
-        log("")
-        log("<B>Setting Current Ouput Level</b>")
-        ' Writes 9.99 engineering units to the physical output, and the level stays there
-        ' after the documentation is returned.
-        setValue(9.99D)
-        log("")
-        log("<B>Reading Current Ouput Level</b>")
-        readValue()
-        creatingDocumentation = False
+        Try
+            initializeAnalogOutput()
+            log("")
+            log("<B>Setting Current Ouput Level</b>")
+            ' Writes 9.99 engineering units to the physical output, and the level stays there
+            ' after the documentation is returned.
+            setValue(9.99D)
+            log("")
+            log("<B>Reading Current Ouput Level</b>")
+            readValue()
+        Finally
+            creatingDocumentation = False
+        End Try
         Return docs
     End Function
     Dim docs As String

@@ -135,15 +135,18 @@ Public Class PELLELIXAnalogProbe
         GetTemperature()
         ' The lock spans both channel accesses and the reset between them.
         PrimaryDS2406.BusMaster.OW_GetLock()
-        PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
-        ' This first response is overwritten below. Only the second access, made after the 100
-        ' ms wait, a reset and re-addressing, supplies the reading.
-        responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
-        System.Threading.Thread.Sleep(100)
-        PrimaryDS2406.BusMaster.OW_ResetBus()
-        PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
-        responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
-        PrimaryDS2406.BusMaster.OW_ReleaseLock()
+        Try
+            PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
+            ' This first response is overwritten below. Only the second access, made after the 100
+            ' ms wait, a reset and re-addressing, supplies the reading.
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
+            System.Threading.Thread.Sleep(100)
+            PrimaryDS2406.BusMaster.OW_ResetBus()
+            PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
+        Finally
+            PrimaryDS2406.BusMaster.OW_ReleaseLock()
+        End Try
 
         Dim responseChars() As Char
         ' Index 9 is passed as owHighByte and supplies the upper 8 bits of the 12-bit result;

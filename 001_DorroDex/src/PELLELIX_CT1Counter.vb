@@ -32,17 +32,21 @@ Public Class PELLELIX_CT1Counter
             releaseLock = False
         End If
 
-        Dim reply = primaryDS2423.BusMaster.OW_ReadFileRecords(2, 1, primaryDS2423.ROMId)
-        ' The reset ends the read before the lock is released.
-        primaryDS2423.BusMaster.OW_ResetBus()
-
-        If releaseLock Then primaryDS2423.BusMaster.OW_ReleaseLock()
+        Dim reply As OWInterface.OW_Response
+        Try
+            reply = primaryDS2423.BusMaster.OW_ReadFileRecords(2, 1, primaryDS2423.ROMId)
+            ' The reset ends the read before the lock is released.
+            primaryDS2423.BusMaster.OW_ResetBus()
+        Finally
+            If releaseLock Then primaryDS2423.BusMaster.OW_ReleaseLock()
+        End Try
 
         If CInt(reply.Exception_Code) = 0 Then
             ' Mid is 1-based, so characters 9 to 16 form an 8-digit hex count. For example,
             ' "0000012C" gives 300.
             Return CLng("&H" & Mid(CStr(reply.Data(0)), 9, 8))
         End If
+        Throw New IO.IOException("CT1 counter read failed: " & reply.Exception_Description)
 
     End Function
 

@@ -19,9 +19,12 @@ Public Class PELLELIX_HumidityTempProbeSHTP
         End If
 
         ' The lock is passed in so that the inner call does not release it.
-        Dim temperature = PrimaryDS2438.GetTemperature(lockid)
-
-        If releaseLock Then PrimaryDS2438.BusMaster.OW_ReleaseLock()
+        Dim temperature As Single
+        Try
+            temperature = PrimaryDS2438.GetTemperature(lockid)
+        Finally
+            If releaseLock Then PrimaryDS2438.BusMaster.OW_ReleaseLock()
+        End Try
 
         Return temperature
 
@@ -38,14 +41,17 @@ Public Class PELLELIX_HumidityTempProbeSHTP
             releaseLock = False
         End If
 
-        'Get the Temperature, which apparently you need
-        Dim TemperatureSingle As Single = getTemperature(lockid)
+        Dim TemperatureSingle, VDDSingle, VADSingle As Single
+        Try
+            'Get the Temperature, which apparently you need
+            TemperatureSingle = getTemperature(lockid)
 
-        'Check to see if the value of the voltage, both VDD and VAD
-        Dim VDDSingle As Single = PrimaryDS2438.GetVoltage(DS2438.AD_SOURCE_VDD, lockid)
-        Dim VADSingle As Single = PrimaryDS2438.GetVoltage(DS2438.AD_SOURCE_VAD, lockid)
-
-        If releaseLock Then PrimaryDS2438.BusMaster.OW_ReleaseLock()
+            'Check to see if the value of the voltage, both VDD and VAD
+            VDDSingle = PrimaryDS2438.GetVoltage(DS2438.AD_SOURCE_VDD, lockid)
+            VADSingle = PrimaryDS2438.GetVoltage(DS2438.AD_SOURCE_VAD, lockid)
+        Finally
+            If releaseLock Then PrimaryDS2438.BusMaster.OW_ReleaseLock()
+        End Try
 
         ' ( VAD / VDD - 0.16) / 0.0062
         Dim HumiditySingle As Single = CSng((VADSingle / VDDSingle - 0.16) / 0.0062)
