@@ -452,9 +452,9 @@ Public Class DS2406
     ''' </summary>
     Private Function fixJ(ByVal current_index As Integer, ByVal option_mask As Integer) As Integer
         Select Case (option_mask And 3)
-            Case 0
+            Case CRC_DISABLE
                 Return 1
-            Case 1
+            Case CRC_EVERY_BYTE
                 Return 3
             Case Else
                 If (current_index And (8 + (24 * (option_mask And 1)) - 1)) = 0 Then

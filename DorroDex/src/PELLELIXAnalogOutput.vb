@@ -148,7 +148,7 @@ Public Class PELLELIXAnalogOutput
             DS2406Data(3) = &HFF
             ' Same call as in setValue except the second argument, which is True here to match the
             ' toggle read/write mode the log describes.
-            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, DS2406.CRC_EVERY_8_BYTES, DS2406.CHANNEL_A_ONLY, True, False)
         Finally
             PrimaryDS2406.BusMaster.OW_ReleaseLock()
         End Try
@@ -228,7 +228,7 @@ Public Class PELLELIXAnalogOutput
             Dim responseData As String
             ' Second argument False selects the write-only mode described in the log; readValue
             ' passes True.
-            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, False, False, 2, 4, True, False)
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, False, False, DS2406.CRC_EVERY_8_BYTES, DS2406.CHANNEL_A_ONLY, True, False)
             ' The reset closes the channel access before the lock is released, so the next bus
             ' user starts after a reset.
             PrimaryDS2406.BusMaster.OW_ResetBus()

@@ -139,11 +139,11 @@ Public Class PELLELIXAnalogProbe
             PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
             ' This first response is overwritten below. Only the second access, made after the 100
             ' ms wait, a reset and re-addressing, supplies the reading.
-            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, DS2406.CRC_EVERY_8_BYTES, DS2406.CHANNEL_A_ONLY, True, False)
             System.Threading.Thread.Sleep(100)
             PrimaryDS2406.BusMaster.OW_ResetBus()
             PrimaryDS2406.BusMaster.OW_AddressDevice(PrimaryDS2406.ROMId)
-            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, 2, 4, True, False)
+            responseData = PrimaryDS2406.ChannelAccess(DS2406Data, True, False, DS2406.CRC_EVERY_8_BYTES, DS2406.CHANNEL_A_ONLY, True, False)
         Finally
             PrimaryDS2406.BusMaster.OW_ReleaseLock()
         End Try
