@@ -11,7 +11,7 @@ runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.c
 : > "$STANDIN_DIR/display"
 Xvfb -displayfd 3 -nolisten tcp 3> "$STANDIN_DIR/display" > "$STANDIN_DIR/xvfb.log" 2>&1 &
 standin_pids+=($!)
-for _ in $(seq 100); do [ -s "$STANDIN_DIR/display" ] && break; sleep 0.1; done
+for _ in $(seq 600); do [ -s "$STANDIN_DIR/display" ] && break; sleep 0.1; done
 DISPLAY=:$(cat "$STANDIN_DIR/display") LD_PRELOAD="$SERIAL_SHIM" mono "$runner" tests/bin/Debug/net48/Tests.dll \
   -noappdomain -parallel none | tee "$STANDIN_DIR/tests.log"
 status=${PIPESTATUS[0]}
